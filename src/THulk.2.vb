@@ -371,53 +371,53 @@ Partial Public Class THulk
                             End If
                         End If
                     End If
+
+                Else
+                    ' A press while holding something releases it. A grabbed ped is released by
+                    ' stopping the Euphoria grab and removing its invincibility.
+                    If Exists(grabbedPed) Then
+                        OH.hideVehicle(grabbedPedAux)
+                        grabbedPed.Euphoria.Grab.Stop()
+                        grabbedPed.Invincible = False
+                        grabbedPed = Nothing
+                    End If
+                    ' The hand anchor is hidden on every release.
+                    OH.hideObject(liftCar_AttachPoint)
+
+                    If Exists(liftedCar) Then
+                        OH.hideVehicle(liftedCarCollision)
+                        ' The car is detached first, then pushed twice. There is a small nudge before
+                        ' the throw animation and a push four times stronger along the facing
+                        ' direction 200 ms later.
+                        Native.Function.Call("detach_car", liftedCar)
+
+                        liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction)
+                        Player.Character.Animation.Play(animSetLiftCars_throw, animLiftCar_throw, 8, AnimationFlags.Unknown01)
+                        Script.Wait(200)
+                        liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction * 4)
+
+                        ' The released car leaves protectedVehicles, as it does when a new grab
+                        ' starts.
+                        If protectedVehicles.Contains(liftedCar) Then protectedVehicles.Remove(liftedCar)
+                        liftedCar = Nothing
+
+                    ElseIf Exists(liftedDumpster) Then
+                        liftedDumpster.Detach()
+                        liftedDumpster.ApplyForce(Vector3.WorldUp + Player.Character.Direction)
+                        Player.Character.Animation.Play(animSetLiftCars_throw, animLiftCar_throw, 8, AnimationFlags.Unknown01)
+                        Script.Wait(200)
+                        liftedDumpster.ApplyForce(Vector3.WorldUp + Player.Character.Direction * 4)
+                        liftedDumpster = Nothing
+
+                    ElseIf Exists(grabbedPole) Then
+                        grabbedPole.Detach()
+                        ' The pole is knocked toward the player's right by a unit offset.
+                        grabbedPole.ApplyForce(Player.Character.GetOffsetPosition(Vector3.RelativeRight) - Player.Character.Position)
+                        grabbedPole = Nothing
+                    End If
+                    ' The custom camera is turned off on every release.
+                    customCam.Deactivate()
                 End If
-
-            Else
-                ' A press while holding something releases it. A grabbed ped is released by
-                ' stopping the Euphoria grab and removing its invincibility.
-                If Exists(grabbedPed) Then
-                    OH.hideVehicle(grabbedPedAux)
-                    grabbedPed.Euphoria.Grab.Stop()
-                    grabbedPed.Invincible = False
-                    grabbedPed = Nothing
-                End If
-                ' The hand anchor is hidden on every release.
-                OH.hideObject(liftCar_AttachPoint)
-
-                If Exists(liftedCar) Then
-                    OH.hideVehicle(liftedCarCollision)
-                    ' The car is detached first, then pushed twice. There is a small nudge before
-                    ' the throw animation and a push four times stronger along the facing
-                    ' direction 200 ms later.
-                    Native.Function.Call("detach_car", liftedCar)
-
-                    liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction)
-                    Player.Character.Animation.Play(animSetLiftCars_throw, animLiftCar_throw, 8, AnimationFlags.Unknown01)
-                    Script.Wait(200)
-                    liftedCar.ApplyForce(Vector3.WorldUp + Player.Character.Direction * 4)
-
-                    ' The released car leaves protectedVehicles, as it does when a new grab
-                    ' starts.
-                    If protectedVehicles.Contains(liftedCar) Then protectedVehicles.Remove(liftedCar)
-                    liftedCar = Nothing
-
-                ElseIf Exists(liftedDumpster) Then
-                    liftedDumpster.Detach()
-                    liftedDumpster.ApplyForce(Vector3.WorldUp + Player.Character.Direction)
-                    Player.Character.Animation.Play(animSetLiftCars_throw, animLiftCar_throw, 8, AnimationFlags.Unknown01)
-                    Script.Wait(200)
-                    liftedDumpster.ApplyForce(Vector3.WorldUp + Player.Character.Direction * 4)
-                    liftedDumpster = Nothing
-
-                ElseIf Exists(grabbedPole) Then
-                    grabbedPole.Detach()
-                    ' The pole is knocked toward the player's right by a unit offset.
-                    grabbedPole.ApplyForce(Player.Character.GetOffsetPosition(Vector3.RelativeRight) - Player.Character.Position)
-                    grabbedPole = Nothing
-                End If
-                ' The custom camera is turned off on every release, even when nothing was held.
-                customCam.Deactivate()
             End If
         End If
         ' This line must run on every tick for the press detection to work.
