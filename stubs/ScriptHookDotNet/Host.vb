@@ -256,9 +256,9 @@ Namespace GTA
                 e.vel = New Vector3(0, 0, e.vel.Z)
             End If
             Dim nextRest As Single = RestHeight(e, nextPos)
-            ' Only what was above the ground lands on it: a thing put under it keeps falling. A ped
-            ' landing faster than 10 m/s falls over.
-            If e.pos.Z >= rest - 0.01 AndAlso nextPos.Z < nextRest Then
+            ' A thing put more than 2 m under the ground keeps falling. A ped landing faster than
+            ' 10 m/s falls over.
+            If e.pos.Z > rest - 2 AndAlso nextPos.Z < nextRest Then
                 nextPos.Z = nextRest
                 If TypeOf e Is Ped AndAlso e.vel.Z < -10 Then CType(e, Ped).ForceRagdoll(1000, True)
                 e.vel.Z = 0
