@@ -95,23 +95,28 @@ Partial Public Class THulk
         targetVeh = Nothing
         targetPed = Nothing
         targetGround = Vector3.Zero
+        Dim d As Double
         For Each veh As Vehicle In World.GetVehicles(pos, 100)
-            If Exists(veh) AndAlso sightDistance(veh.Position) < nearest Then
-                nearest = sightDistance(veh.Position)
+            If Not Exists(veh) Then Continue For
+            d = sightDistance(veh.Position)
+            If d < nearest Then
+                nearest = d
                 targetVeh = veh
             End If
         Next
         For Each p As Ped In World.GetPeds(pos, 100)
-            If Exists(p) AndAlso p <> Player.Character AndAlso sightDistance(p.Position) < nearest Then
-                nearest = sightDistance(p.Position)
+            If Not Exists(p) OrElse p = Player.Character Then Continue For
+            d = sightDistance(p.Position)
+            If d < nearest Then
+                nearest = d
                 targetPed = p
                 targetVeh = Nothing
             End If
         Next
         If Exists(targetVeh) OrElse Exists(targetPed) Then Exit Sub
-        For d As Integer = 1 To 100
-            Dim ground As Vector3 = World.GetGroundPosition(camPos + camDir * d, GroundType.Highest)
-            If camPos.Z + camDir.Z * d <= ground.Z Then
+        For ahead As Integer = 1 To 100
+            Dim ground As Vector3 = World.GetGroundPosition(camPos + camDir * ahead, GroundType.Highest)
+            If camPos.Z + camDir.Z * ahead <= ground.Z Then
                 targetGround = ground
                 Exit For
             End If
