@@ -110,6 +110,8 @@ Partial Public Class THulk
                             bResetGrabbedPed = True
                             timePedGrabbed = 0
                             Player.CanControlCharacter = True
+                            Native.Function.Call("set_char_collision", Player.Character, True)
+                            Player.Character.FreezePosition = False
 
                         Catch
                             Player.CanControlCharacter = True

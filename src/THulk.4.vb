@@ -252,6 +252,7 @@ Partial Public Class THulk
             If customCam.isActive AndAlso deactivateCustomCam Then
                 deactivateCustomCam = False
                 bAdaptCCDefaultPos = True
+                lastCCDist = 15
             End If
             targetPed = Nothing
             targetVeh = Nothing

@@ -292,9 +292,11 @@ Partial Public Class THulk
                         ' This is set both at the normal end and in Catch. Early Returns inside
                         ' the Try skip it.
                         bAdaptCCDefaultPos = True
+                        lastCCDist = 15
                     Catch
                         Player.Character.Task.ClearAllImmediately()
                         bAdaptCCDefaultPos = True
+                        lastCCDist = 15
                     End Try
                 End If
             End If

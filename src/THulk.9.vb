@@ -71,11 +71,13 @@ Partial Public Class THulk
     ''' <summary>
     ''' While aiming, every 100 of intervalFix time: the vehicle or ped 3 to 100 m away that lies nearest to
     ''' the camera's line of sight, within 3 m of it, becomes the target; with none, the ground point the
-    ''' camera looks at. Not aiming clears the ground target (aimTick2 clears the others).
+    ''' camera looks at. Not aiming clears the ground target (aimTick2 clears the others) and the timer, so
+    ''' the next aim searches at once.
     ''' </summary>
     Private Sub searchForTargetsTick()
         If Not bAimDown Then
             targetGround = Vector3.Zero
+            timeSearchTargets = 0
             Exit Sub
         End If
         If timeSearchTargets > 0 Then

@@ -522,9 +522,9 @@ Partial Public Class THulk
                 d = customCam.Position.DistanceTo(Game.DefaultCamera.Position)
 
                 ' The camera only moves while it gets closer each tick and stays between 0.5 and
-                ' 15 away. lastCCDist must be at least the current distance before
-                ' bAdaptCCDefaultPos is set, or the move stops at once. The step is rage times
-                ' 0.02, so 2.0 units per tick at full rage.
+                ' 15 away. lastCCDist is set to 15 wherever bAdaptCCDefaultPos is set, so the
+                ' first step always runs. The step is rage times 0.02, so 2.0 units per tick at
+                ' full rage.
                 If d <= 15 AndAlso lastCCDist >= d AndAlso d >= 0.5 AndAlso customCam.isActive Then
 
                     customCam.Position += Vector3.Normalize(Game.DefaultCamera.Position - customCam.Position) * CSng(rageMeter) * 0.02F

@@ -49,6 +49,12 @@ Public Class GrabTests
         h.Run(300)
         Assert.False(ped.Invincible)
         Assert.Equal("euphoria grab stopped", ped.CurrentTask)
+        ' After a ped the player walks again and can lift a car.
+        Play.Tap(h, GameKey.MoveForward, 300)
+        Dim car As Vehicle = h.AddVehicle("admiral", 0, h.Player.Character.Position.Y + 1.2F)
+        h.Press(Keys.E)
+        h.Run(300)
+        Assert.NotNull(car.AttachedTo)
     End Sub
 
     <Fact>

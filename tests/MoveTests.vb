@@ -91,6 +91,11 @@ Public Class MoveTests
         Assert.True(Logged(h, "SET_CHAR_NEVER_TARGETTED(" & nearPed.ToString()))
         Assert.False(Logged(h, "SET_CHAR_NEVER_TARGETTED(" & farPed.ToString()))
         h.Release(GameKey.Aim)
+        ' The script camera eases back to the default one before it goes off.
+        Dim distance As Single = Game.CurrentCamera.Position.DistanceTo(Game.DefaultCamera.Position)
+        h.Run(100)
+        Assert.True(Game.CurrentCamera.isActive)
+        Assert.True(Game.CurrentCamera.Position.DistanceTo(Game.DefaultCamera.Position) < distance - 0.3)
         h.Run(8000)
         Assert.False(Game.CurrentCamera.isActive)
     End Sub
