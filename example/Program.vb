@@ -101,7 +101,7 @@ Module Program
             If Not e.Visible Then hidden += 1 : Continue For
             Dim state As String = ""
             Dim ped As Ped = TryCast(e, Ped)
-            If ped IsNot Nothing Then state = If(ped.Health <= 0, " dead", If(ped.isRagdoll, " ragdoll", "")) & " task " & ped.CurrentTask
+            If ped IsNot Nothing Then state = If(ped.Health <= 0, " dead", If(ped.isRagdoll, " ragdoll", "")) & " task " & ped.CurrentTask & " weapon " & ped.Weapons.Current.ToString()
             If TypeOf e Is Vehicle Then state = " engine " & CType(e, Vehicle).EngineHealth
             Console.WriteLine("{0} {1} at {2} health {3}{4} attached to {5} mission {6}{7}", e, e.Model, e.Position, e.Health, state,
                 If(e.AttachedTo Is Nothing, "nothing", e.AttachedTo.ToString()), e.isRequiredForMission, If(Script.Exists(e), "", " (gone)"))

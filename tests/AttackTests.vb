@@ -83,14 +83,19 @@ Public Class AttackTests
     <Fact>
     Public Sub LeapAttackFliesAtTheAimedCarAndHitsIt()
         Dim h As Host = Play.Start()
-        Dim car As Vehicle = h.AddVehicle("admiral", 0, 20)
         h.Turn(0, -3)
-        h.Hold(GameKey.Aim, 100)
-        h.Hold(CType(4, GameKey), 100)
-        h.Run(100)
-        Assert.True(Logged(h, "general_explosions_molotov_woof_near1_2"))
-        Assert.Equal(-1, car.PetrolTankHealth)
-        Assert.True(Logged(h, "native SET_CAM_SHAKE(script camera, 0, 300)"))
+        ' A second leap in the same session goes for its own aimed car too.
+        For leap As Integer = 1 To 2
+            Dim car As Vehicle = h.AddVehicle("admiral", 0, h.Player.Character.Position.Y + 20)
+            h.Hold(GameKey.Aim, 100)
+            h.Hold(CType(4, GameKey), 100)
+            h.Run(100)
+            Assert.True(Logged(h, "general_explosions_molotov_woof_near1_2"))
+            Assert.Equal(-1, car.PetrolTankHealth)
+            Assert.True(h.Player.Character.Position.DistanceTo(car.Position) < 3)
+            Assert.True(Logged(h, "native SET_CAM_SHAKE(script camera, 0, 300)"))
+            h.Run(2000)
+        Next
     End Sub
 
 End Class

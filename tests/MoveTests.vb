@@ -63,7 +63,7 @@ Public Class MoveTests
     <Fact>
     Public Sub JumpKeyClingsToAWallCrouchClimbsAndAttackLeaps()
         Dim h As Host = Play.Start()
-        h.AddBuilding(-10, 1, 10, 20, 60)
+        h.AddBuilding(-10, 1, 10, 20, 36)
         Dim p As Ped = h.Player.Character
         Play.Tap(h, GameKey.Aim, 200)
         h.Run(2300)
@@ -78,6 +78,9 @@ Public Class MoveTests
         Play.Tap(h, GameKey.Attack)
         h.Run(900)
         Assert.True(p.Position.Z > z + 5)
+        ' The leap off the top lands on the roof.
+        h.Run(3000)
+        Assert.Equal(37.0F, p.Position.Z, 2)
     End Sub
 
     <Fact>

@@ -8,17 +8,22 @@ Public Class WorldTests
     <Fact>
     Public Sub CaughtRocketIsThrownBackAtTheAimedPed()
         Dim h As Host = Play.Start()
-        Dim ped As Ped = h.AddPed(0, 20)
-        h.Hold(Keys.E)
-        h.AddObject("cj_rpg_rocket", 0, 8, 6.5F, New Vector3(0, -20, 0))
-        h.Run(600)
-        h.Release(Keys.E)
-        Assert.Equal(h.Player.Character, CType(h.Entities.Single(Function(e) e.Model.Name = "cj_rpg_rocket" AndAlso e.AttachedTo IsNot Nothing).AttachedTo, Ped))
-        Assert.False(h.Player.Character.isRagdoll)
-        Play.Tap(h, GameKey.Aim)
-        h.Run(1500)
-        Dim explosion As String = h.Events.Last(Function(line) line.Contains("explosion Rocket"))
-        Assert.Contains("(0, 19.", explosion)
+        h.AddPed(0, 20)
+        h.AddPed(-10, 17.3F)
+        ' Caught again, a rocket leaves the hand and goes for the newly aimed ped, here one below the line of sight.
+        For Each aim As String() In {New String() {"0", "0", "(0, 19."}, New String() {"30", "3", "(-9."}}
+            h.Turn(CSng(aim(0)), CSng(aim(1)))
+            h.Hold(Keys.E)
+            h.AddObject("cj_rpg_rocket", 0, 8, 6.5F, New Vector3(0, -20, 0))
+            h.Run(600)
+            h.Release(Keys.E)
+            Assert.Equal(h.Player.Character, CType(h.Entities.Single(Function(e) e.Model.Name = "cj_rpg_rocket" AndAlso e.AttachedTo IsNot Nothing).AttachedTo, Ped))
+            Assert.False(h.Player.Character.isRagdoll)
+            Play.Tap(h, GameKey.Aim)
+            h.Run(1500)
+            Dim explosion As String = h.Events.Last(Function(line) line.Contains("explosion Rocket"))
+            Assert.Contains(aim(2), explosion)
+        Next
     End Sub
 
     <Fact>

@@ -52,6 +52,8 @@ Namespace GTA
         Private pendingWanted As Integer
         Private street As Single = 5
         Private ptfxHandles As Integer
+        ''' <summary>No thing moves faster: one pushed on and on, or falling, settles at this speed (m/s).</summary>
+        Private Const TopSpeed As Single = 50
 
         ''' <summary>A world with the player standing at (0, 0) facing +Y.</summary>
         Public Sub New()
@@ -232,7 +234,8 @@ Namespace GTA
                 Dim p As Ped = TryCast(e, Ped)
                 If p IsNot Nothing Then p.Animation.Advance(0.01)
                 Dim o As [Object] = TryCast(e, [Object])
-                If o IsNot Nothing AndAlso o.recordsCollisions AndAlso Not o.collided Then
+                ' A thing whose collision is off collides with nothing.
+                If o IsNot Nothing AndAlso o.recordsCollisions AndAlso o.collision AndAlso Not o.collided Then
                     o.collided = o.pos.Z <= RestHeight(o, o.pos) + 0.01 OrElse Entities.Any(Function(other) other IsNot o.parent AndAlso Entity.Touching(o, other))
                 End If
             Next
@@ -240,7 +243,8 @@ Namespace GTA
 
         ''' <summary>
         ''' One 10 ms step of an entity that is neither frozen nor attached: gravity while above its rest
-        ''' height (helicopters hover), friction on the ground, walls of buildings, and the player's walk.
+        ''' height (helicopters hover), the top speed, friction on the ground, walls of buildings, and the
+        ''' player's walk.
         ''' </summary>
         Private Sub Move(ByVal e As Entity)
             Dim rest As Single = RestHeight(e, e.pos)
@@ -250,12 +254,14 @@ Namespace GTA
             ElseIf Not e.Model.isHelicopter Then
                 e.vel.Z -= 0.098F
             End If
+            If e.vel.Length() > TopSpeed Then e.vel = Vector3.Normalize(e.vel) * TopSpeed
             Dim nextPos As Vector3 = e.pos + e.vel * 0.01F
             If InsideWall(nextPos, e) Then
                 nextPos = New Vector3(e.pos.X, e.pos.Y, nextPos.Z)
                 e.vel = New Vector3(0, 0, e.vel.Z)
             End If
-            Dim nextRest As Single = RestHeight(e, nextPos)
+            ' It lands on the highest surface under the step's higher end, so a fall meets a roof it passes.
+            Dim nextRest As Single = RestHeight(e, New Vector3(nextPos.X, nextPos.Y, Math.Max(e.pos.Z, nextPos.Z)))
             ' A thing put more than 2 m under the ground keeps falling. A ped landing faster than
             ' 10 m/s falls over.
             If e.pos.Z > rest - 2 AndAlso nextPos.Z < nextRest Then
@@ -327,7 +333,9 @@ Namespace GTA
                     If CBool(args(1)) AndAlso Not o.recordsCollisions Then o.collided = False
                     o.recordsCollisions = CBool(args(1))
                 Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
-                    Return CType(args(0), [Object]).collided
+                    ' The record is of the collisions since recording was last turned on; while it is off there is none.
+                    Dim o As [Object] = CType(args(0), [Object])
+                    Return o.recordsCollisions AndAlso o.collided
                 Case "START_PTFX_ON_OBJ"
                     ptfxHandles += 1
                     Return ptfxHandles
