@@ -43,12 +43,12 @@ Partial Public Class THulk
                             If distance < disttomin Then
                                 disttomin = distance
                                 grabbedPed = nearbyPed
-                                killedCopsCount += 1
                             End If
                         End If
                     Next
 
                     If Exists(grabbedPed) Then
+                        killedCopsCount += 1
                         Player.CanControlCharacter = False
                         Player.Character.FreezePosition = True
                         Try
@@ -290,7 +290,7 @@ Partial Public Class THulk
                                 Next
                             End If
 
-                            If Not Exists(liftedDumpster) Then
+                            If Not Exists(liftedCar) AndAlso Not Exists(liftedDumpster) Then
                                 For Each lpole As GTA.Object In lampPoles
                                     If Exists(lpole) Then
                                         ' Damaged lamp poles are never grabbed.

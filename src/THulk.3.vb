@@ -283,14 +283,14 @@ Partial Public Class THulk
                     For Each pedLoop As Ped In World.GetPeds(Player.Character.Position, 50)
                         If Exists(pedLoop) Then
                             ' With a wanted level above 3, at most two cops at a time are given
-                            ' rockets.
-                            If pedLoop.PedType = PedType.Cop AndAlso pedLoop.Health > 0 AndAlso Not copsWithNormalGuns.Contains(pedLoop) AndAlso copsWithRPG.Count < 2 Then
+                            ' rockets. Each ped is listed once.
+                            If pedLoop.PedType = PedType.Cop AndAlso pedLoop.Health > 0 AndAlso Not copsWithNormalGuns.Contains(pedLoop) AndAlso Not copsWithRPG.Contains(pedLoop) AndAlso copsWithRPG.Count < 2 Then
                                 pedLoop.Weapons.RemoveAll()
                                 pedLoop.Weapons.RocketLauncher.Ammo = 100
                                 pedLoop.Weapons.RocketLauncher.Select()
                                 pedLoop.Accuracy = 100
                                 copsWithRPG.Add(pedLoop)
-                            ElseIf pedLoop.Health > 0 Then
+                            ElseIf pedLoop.Health > 0 AndAlso Not copsWithNormalGuns.Contains(pedLoop) AndAlso Not copsWithRPG.Contains(pedLoop) Then
                                 copsWithNormalGuns.Add(pedLoop)
                             End If
 

@@ -168,11 +168,10 @@ Partial Public Class THulk
                         While (Exists(targetVeh) AndAlso Not Player.Character.isTouching(targetVeh) AndAlso Player.Character.Position.DistanceTo(targetVeh.GetOffsetPosition(Vector3.RelativeTop * targetVehSizeZ)) > 2 AndAlso Player.Character.Position.DistanceTo(targetVeh.GetOffsetPosition(Vector3.RelativeFront * targetVehSizeY)) > 2 AndAlso Player.Character.Position.DistanceTo(targetVeh.GetOffsetPosition(Vector3.RelativeBack * targetVehSizeY)) > 2) OrElse (Exists(targetPed) AndAlso Player.Character.Position.DistanceTo(targetPos) > 2) OrElse (targetGround <> Vector3.Zero AndAlso Player.Character.Position.DistanceTo(targetGround) > 2)
                             'update target pos
                             If Exists(targetVeh) Then
-                                ' For a ped target, targetPos keeps the position read before
-                                ' take-off. Only the velocity is refreshed.
                                 targetPos = targetVeh.Position
                                 targetVel = targetVeh.Velocity
                             ElseIf Exists(targetPed) Then
+                                targetPos = targetPed.Position
                                 targetVel = targetPed.Velocity
                             End If
                             If Exists(targetPed) Then

@@ -53,6 +53,7 @@ Partial Public Class THulk
                     World.AddExplosion(pos, ExplosionType.Default, 0.5F, False, True, 0.05F)
                     Native.Function.Call("trigger_PTFX", "imp_bullet_concrete", pos.X, pos.Y, pos.Z, 0, 0, 0, 2.0)
                     Native.Function.Call("play_sound_from_position", -1, "general_explosions_exp_mids_2_l", pos.X, pos.Y, pos.Z)
+                    redoPunchAttack = False
                     Return
                 End If
             Next
@@ -83,8 +84,10 @@ Partial Public Class THulk
                 wtime = 0.8
             End If
             If redoPunchAttack Then
-                ' A chained attack lets go earlier, e.g. wtime 0.8 becomes 0.64.
+                ' A chained attack lets go earlier, e.g. wtime 0.8 becomes 0.64. The chain is
+                ' taken here, so a return before the hit does not start another attack.
                 wtime *= 0.8
+                redoPunchAttack = False
             End If
             If basicAttackCounter = 3 Then
                 animName = "pickuprubbish"

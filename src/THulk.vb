@@ -711,6 +711,8 @@ Partial Public Class THulk
                         Native.Function.Call("trigger_PTFX", "break_water_barrel", Player.Character.Position.X, _
                             Player.Character.Position.Y, Player.Character.Position.Z, 0, 0, 0, 1.0)
 
+                        timePTFXWater = 200
+
                     End If
 
                 Else

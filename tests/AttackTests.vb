@@ -37,6 +37,14 @@ Public Class AttackTests
         Play.Tap(h, GameKey.Attack)
         h.Run(400)
         Assert.True(Logged(h, "explosion Default at (0, 1, 5) radius 0.5"))
+        ' A key held into a hit chains one attack: a body ahead makes it one ground attack, not one a tick.
+        h = Play.Start()
+        h.Hold(GameKey.Attack, 400)
+        h.Run(10)
+        ped = h.AddPed(0, h.Player.Character.Position.Y + 1.5F)
+        ped.Die()
+        h.Run(1000)
+        Assert.Equal(1, h.Events.Where(Function(line) line.Contains("radius 0.5")).Count())
         h = Play.Start()
         Dim first As Integer = h.Events.Count
         Play.Tap(h, GameKey.Attack)
@@ -96,6 +104,14 @@ Public Class AttackTests
             Assert.True(Logged(h, "native SET_CAM_SHAKE(script camera, 0, 300)"))
             h.Run(2000)
         Next
+        ' A ped that moves once the Hulk takes off is hit where it is now.
+        Dim ped As Ped = h.AddPed(h.Player.Character.Position.X, h.Player.Character.Position.Y + 15)
+        Dim movedTo As Vector3 = ped.Position + New Vector3(6, 0, 0)
+        AddHandler h.Recorded, Sub(line) If line.Contains("molotov_woof_near1_2") Then ped.Position = movedTo
+        h.Hold(GameKey.Aim, 100)
+        h.Hold(CType(4, GameKey), 100)
+        h.Run(100)
+        Assert.True(h.Player.Character.Position.DistanceTo(movedTo) < 3)
     End Sub
 
 End Class

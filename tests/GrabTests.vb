@@ -9,9 +9,12 @@ Public Class GrabTests
     Public Sub GrabLiftsACarAndASecondPressDropsIt()
         Dim h As Host = Play.Start()
         Dim car As Vehicle = h.AddVehicle("admiral", 0, 1.2)
+        ' A lamp pole touched too is left where it stands.
+        Dim pole As GTA.Object = h.AddObject("CJ_LAMPPOST_1", -0.3, -0.4)
         h.Press(Keys.E)
         h.Run(300)
         Assert.NotNull(car.AttachedTo)
+        Assert.Null(pole.AttachedTo)
         Assert.True(car.Position.Z > 6)
         h.Run(1000)
         Assert.NotNull(car.AttachedTo)

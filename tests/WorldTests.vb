@@ -59,6 +59,12 @@ Public Class WorldTests
         h.WantedLevel = 4
         h.Run(2500)
         Assert.Equal(Weapon.Heavy_RocketLauncher, cop.Weapons.Current)
+        ' The second rocket goes to a cop who comes later, and each ped is listed once.
+        Dim second As Ped = h.AddPed(-30, 0, cop:=True)
+        h.Run(2500)
+        Assert.Equal(Weapon.Heavy_RocketLauncher, second.Weapons.Current)
+        Dim normalGuns As List(Of Ped) = Field(Of List(Of Ped))("copsWithNormalGuns")
+        Assert.Equal(normalGuns.Distinct().Count(), normalGuns.Count)
     End Sub
 
     <Fact>
