@@ -393,7 +393,7 @@ Partial Public Class THulk : Inherits Script
                         pObj.Task.ClearAllImmediately()
                         pObj.ForceRagdoll(3000, True)
                         pObj.Health -= 200
-                        killedCopsCount += 1
+                        pedHitCount += 1
                     End If
                 Next
 
@@ -472,7 +472,7 @@ Partial Public Class THulk : Inherits Script
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, Color.LightGreen)
     End Sub
 
-    Private Sub drawTextWithEffect2(ByVal e As GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double)
+    Private Sub drawTextWithShadow(ByVal e As GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double)
         e.Graphics.DrawText(text, (x + 2) * width_Coef, (y + 2) * height_Coef, Color.Green)
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, Color.LightGreen)
     End Sub
@@ -493,8 +493,8 @@ Partial Public Class THulk : Inherits Script
                 yAux = TRandom.Next(rageMeter * (-0.1), rageMeter * 0.1)
             End If
 
-            drawTextWithEffect2(e, "RAGE: " + Math.Round(rageMeter, 0).ToString(), 290 + xAux, 940 + yAux)
-            drawTextWithEffect2(e, "Health: " + Player.Character.Health.ToString(), 265 + xAux, 970 + yAux)
+            drawTextWithShadow(e, "RAGE: " + Math.Round(rageMeter, 0).ToString(), 290 + xAux, 940 + yAux)
+            drawTextWithShadow(e, "Health: " + Player.Character.Health.ToString(), 265 + xAux, 970 + yAux)
 
             If bAimDown Then
                 e.Graphics.DrawLine(829 * width_Coef, 525 * height_Coef, 849 * width_Coef, 525 * height_Coef, 4, Color.Green)

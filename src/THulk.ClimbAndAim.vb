@@ -207,7 +207,7 @@ Partial Public Class THulk
 #End Region
 
 #Region "AIM"
-    Private Sub aimTick2()
+    Private Sub aimCameraTick()
         If bAimDown Then
             Player.Character.PreventRagdoll = True
             If Not Exists(Game.DefaultCamera) Then

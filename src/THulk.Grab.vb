@@ -48,7 +48,7 @@ Partial Public Class THulk
                     Next
 
                     If Exists(grabbedPed) Then
-                        killedCopsCount += 1
+                        pedHitCount += 1
                         Player.CanControlCharacter = False
                         Player.Character.FreezePosition = True
                         Try
@@ -236,9 +236,9 @@ Partial Public Class THulk
                             Next
                             ' Dumpsters are searched only when no vehicle was lifted.
                             If Not Exists(liftedCar) Then
-                                For Each dumspter As GTA.Object In dumpsters
-                                    If Exists(dumspter) AndAlso Player.Character.isTouching(dumspter) Then
-                                        liftedDumpster = dumspter
+                                For Each dumpster As GTA.Object In dumpsters
+                                    If Exists(dumpster) AndAlso Player.Character.isTouching(dumpster) Then
+                                        liftedDumpster = dumpster
                                         liftedDumpster.Detach()
                                         ' Unanchoring and unfreezing let the dumpster move when
                                         ' forces are applied and when it is attached.

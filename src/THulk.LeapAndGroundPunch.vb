@@ -495,11 +495,11 @@ Partial Public Class THulk
                             jumpedPed.Add(ped)
                             ped.Euphoria.BodyBalance.Start()
                             ' The upward push is 5 + rage × 0.1, plus 2 away from the player, plus
-                            ' the camera direction. killedCopsCount goes up for every ped hit
+                            ' the camera direction. pedHitCount goes up for every ped hit
                             ' here.
                             ped.ApplyForce(Vector3.WorldUp * (5 + (rageMeter * 0.1)) + Vector3.Normalize(ped.Position - Player.Character.Position) * 2 + camDir, Vector3.WorldNorth)
                             ped.Health -= 100
-                            killedCopsCount += 1
+                            pedHitCount += 1
                             If Not ped.isRagdoll Then
                                 ped.Die()
                             End If

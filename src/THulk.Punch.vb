@@ -158,7 +158,7 @@ Partial Public Class THulk
 
             ' Only the hook branch fills this. After a slam it stays empty and the per-target loop
             ' below does nothing.
-            Dim copsPunched As New List(Of Ped)
+            Dim pedsPunched As New List(Of Ped)
             If basicAttackCounter = 3 Then
                 pos = Player.Character.Position.ToGround + Player.Character.Direction
                 Native.Function.Call("SET_CHAR_ANIM_SPEED", Player.Character, animSet.Name, animName, 0.05)
@@ -180,7 +180,7 @@ Partial Public Class THulk
                             coli.ApplyForce(Vector3.WorldUp * 2.0F + Vector3.Normalize(coli.Position - Player.Character.Position) * 2.0F, Vector3.WorldNorth)
                             coli.Health -= 100
                             ' Counts hits, not deaths.
-                            killedCopsCount += 1
+                            pedHitCount += 1
                         End If
                     Next
                     For Each coli As Vehicle In World.GetVehicles(pos, 2.5F)
@@ -194,7 +194,7 @@ Partial Public Class THulk
             Else
                 For Each coli As Ped In World.GetPeds(posR, 1.5F)
                     If Exists(coli) AndAlso coli <> Player.Character Then
-                        copsPunched.Add(coli)
+                        pedsPunched.Add(coli)
                         coli.PreventRagdoll = False
                     End If
                 Next
@@ -204,7 +204,7 @@ Partial Public Class THulk
 
 
             Dim posHit As Vector3 = posR + Vector3.WorldUp * 0.5F
-            For Each coli As Ped In copsPunched
+            For Each coli As Ped In pedsPunched
                 If Exists(coli) AndAlso coli <> Player.Character AndAlso Not coli.isInVehicle Then
                     ' Only peds whose head is within 0.5 of the height 0.5 above posR are struck,
                     ' so lying or crouched targets are missed.
@@ -215,7 +215,7 @@ Partial Public Class THulk
                         coli.ForceRagdoll(3000, True)
                         coli.ApplyForce(Vector3.Normalize(posL - Player.Character.Position) * 15.0F + Vector3.WorldUp, Vector3.WorldNorth)
                         coli.Health -= 100
-                        killedCopsCount += 1
+                        pedHitCount += 1
                     End If
                 End If
             Next

@@ -171,7 +171,7 @@ Partial Public Class THulk
                             If wantedLevel < 1 Then
                                 ' Any value above 5 makes the next checkWantedLevelTick raise the
                                 ' wanted level by one.
-                                killedCopsCount = 50
+                                pedHitCount = 50
                             End If
 
                         ElseIf ped.Position.DistanceTo(Player.Character.Position) <= scareRadius Then
@@ -215,10 +215,10 @@ Partial Public Class THulk
                 Native.Function.Call("APPLY_WANTED_LEVEL_CHANGE_NOW", Player)
             End If
 
-            ' More than 5 kills raises the level by one and resets the count. NO_DROP keeps the
+            ' More than 5 hits raise the level by one and reset the count. NO_DROP keeps the
             ' level from falling.
-            If killedCopsCount > 5 Then
-                killedCopsCount = 0
+            If pedHitCount > 5 Then
+                pedHitCount = 0
                 wantedLevel += 1
                 Native.Function.Call("ALTER_WANTED_LEVEL_NO_DROP", Player, CInt(wantedLevel))
                 Native.Function.Call("APPLY_WANTED_LEVEL_CHANGE_NOW", Player)

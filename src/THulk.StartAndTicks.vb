@@ -28,32 +28,32 @@ Partial Public Class THulk
     Private Sub setRestoreEntityMissionReq(ByVal radius As Double)
         Dim pos As Vector3 = Player.Character.Position
         For Each p As Ped In World.GetPeds(pos, radius)
-            If Exists(p) AndAlso p <> Player.Character AndAlso Not restorePedMissionReq.Exists(Function(r) r.p = p) Then
+            If Exists(p) AndAlso p <> Player.Character AndAlso Not restoreEntityMissionReq.Exists(Function(r) r.p = p) Then
                 p.isRequiredForMission = True
-                tmpRestoreEntityMIssionReq = New TrestoreMissionReq
-                tmpRestoreEntityMIssionReq.p = p
-                restorePedMissionReq.Add(tmpRestoreEntityMIssionReq)
+                tmpRestoreEntityMissionReq = New TrestoreMissionReq
+                tmpRestoreEntityMissionReq.p = p
+                restoreEntityMissionReq.Add(tmpRestoreEntityMissionReq)
             End If
         Next
         For Each v As Vehicle In World.GetVehicles(pos, radius)
-            If Exists(v) AndAlso Not restorePedMissionReq.Exists(Function(r) r.v = v) Then
+            If Exists(v) AndAlso Not restoreEntityMissionReq.Exists(Function(r) r.v = v) Then
                 v.isRequiredForMission = True
-                tmpRestoreEntityMIssionReq = New TrestoreMissionReq
-                tmpRestoreEntityMIssionReq.v = v
-                restorePedMissionReq.Add(tmpRestoreEntityMIssionReq)
+                tmpRestoreEntityMissionReq = New TrestoreMissionReq
+                tmpRestoreEntityMissionReq.v = v
+                restoreEntityMissionReq.Add(tmpRestoreEntityMissionReq)
             End If
         Next
     End Sub
 
     ''' <summary>Counts each queued entity's time down; when it runs out, the game may clean it up again.</summary>
     Private Sub restoreEntityMissionReqTick()
-        For i As Integer = restorePedMissionReq.Count - 1 To 0 Step -1
-            tmpRestoreEntityMIssionReq = restorePedMissionReq(i)
-            tmpRestoreEntityMIssionReq.time -= intervalFix()
-            If tmpRestoreEntityMIssionReq.time <= 0 Then
-                If Exists(tmpRestoreEntityMIssionReq.p) Then tmpRestoreEntityMIssionReq.p.isRequiredForMission = False
-                If Exists(tmpRestoreEntityMIssionReq.v) Then tmpRestoreEntityMIssionReq.v.isRequiredForMission = False
-                restorePedMissionReq.RemoveAt(i)
+        For i As Integer = restoreEntityMissionReq.Count - 1 To 0 Step -1
+            tmpRestoreEntityMissionReq = restoreEntityMissionReq(i)
+            tmpRestoreEntityMissionReq.time -= intervalFix()
+            If tmpRestoreEntityMissionReq.time <= 0 Then
+                If Exists(tmpRestoreEntityMissionReq.p) Then tmpRestoreEntityMissionReq.p.isRequiredForMission = False
+                If Exists(tmpRestoreEntityMissionReq.v) Then tmpRestoreEntityMissionReq.v.isRequiredForMission = False
+                restoreEntityMissionReq.RemoveAt(i)
             End If
         Next
     End Sub
@@ -71,7 +71,7 @@ Partial Public Class THulk
     ''' <summary>
     ''' While aiming, every 100 of intervalFix time: the vehicle or ped 3 to 100 m away that lies nearest to
     ''' the camera's line of sight, within 3 m of it, becomes the target; with none, the ground point the
-    ''' camera looks at. Not aiming clears the ground target (aimTick2 clears the others) and the timer, so
+    ''' camera looks at. Not aiming clears the ground target (aimCameraTick clears the others) and the timer, so
     ''' the next aim searches at once.
     ''' </summary>
     Private Sub searchForTargetsTick()
@@ -259,7 +259,7 @@ Partial Public Class THulk
                 p.ForceRagdoll(3000, True)
                 p.ApplyForce(Vector3.Normalize(p.Position - pos) * 15.0F + Vector3.WorldUp * 3.0F)
                 p.Health -= 100
-                killedCopsCount += 1
+                pedHitCount += 1
             End If
         Next
         For Each v As Vehicle In World.GetVehicles(pos, reach)
@@ -336,7 +336,7 @@ Partial Public Class THulk
         lampPoles = New List(Of GTA.Object)
         dumpsters = New List(Of GTA.Object)
         protectedVehicles = New List(Of Vehicle)
-        restorePedMissionReq = New List(Of TrestoreMissionReq)
+        restoreEntityMissionReq = New List(Of TrestoreMissionReq)
         shootingHeliList = New List(Of TShootingHeli)
         copsWithNormalGuns = New List(Of Ped)
         copsWithRPG = New List(Of Ped)
@@ -522,7 +522,7 @@ End Class
 
 #Region "class xmenu"
 Public Class XControls
-    Public leftSitck_x, leftSitck_y, rightStick_x, rightStick_y As GTA.Native.Pointer
+    Public leftStick_x, leftStick_y, rightStick_x, rightStick_y As GTA.Native.Pointer
     Public BUTTON_BACK As Short = 13
     Public BUTTON_START As Short = 12
     Public BUTTON_X As Short = 14
@@ -541,13 +541,13 @@ Public Class XControls
     Public BUTTON_STICK_RIGHT As Short = 19
     Public PacketNumber As Integer = 0
     Public Sub New()
-        leftSitck_x = New GTA.Native.Pointer(GetType(Integer))
-        leftSitck_y = New GTA.Native.Pointer(GetType(Integer))
+        leftStick_x = New GTA.Native.Pointer(GetType(Integer))
+        leftStick_y = New GTA.Native.Pointer(GetType(Integer))
         rightStick_x = New GTA.Native.Pointer(GetType(Integer))
         rightStick_y = New GTA.Native.Pointer(GetType(Integer))
         ' Sticks read 0 until the first update with a controller.
-        leftSitck_x.SetValue(0)
-        leftSitck_y.SetValue(0)
+        leftStick_x.SetValue(0)
+        leftStick_y.SetValue(0)
         rightStick_x.SetValue(0)
         rightStick_y.SetValue(0)
         PacketNumber = 1
@@ -559,7 +559,7 @@ Public Class XControls
     Public Sub UpdateAnalogueSticksData(Optional ByVal control_number As Short = 0)
         If usingController() Then
             If PacketNumber > 0 Then
-                GTA.Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", control_number, leftSitck_x, leftSitck_y, rightStick_x, rightStick_y)
+                GTA.Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", control_number, leftStick_x, leftStick_y, rightStick_x, rightStick_y)
             End If
         End If
     End Sub

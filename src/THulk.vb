@@ -185,15 +185,15 @@ Partial Public Class THulk
     Private wallClimbGrabPos As Vector3
     Private timeCheckWallClimb As Double
 
-    Private restorePedMissionReq As List(Of TrestoreMissionReq)
-    Private tmpRestoreEntityMIssionReq As TrestoreMissionReq
+    Private restoreEntityMissionReq As List(Of TrestoreMissionReq)
+    Private tmpRestoreEntityMissionReq As TrestoreMissionReq
     Private tmpShootingHeli As TShootingHeli
     Private shootingHeliList As List(Of TShootingHeli)
     Private timeSearchForHeli As Double
 
     Private timeCheckWantedLevel As Double
     Private wantedLevel As Int16
-    Private killedCopsCount As Int16
+    Private pedHitCount As Int16
 
     '-------------------------------------------
     'FAKE ROCKET SHOOT
@@ -667,7 +667,7 @@ Partial Public Class THulk
         '-------------------------------------------------------------
         'LHULKATTACK
 
-        aimTick2()
+        aimCameraTick()
 
         '-------------------------------------------------------------
         'LHULKATTACK

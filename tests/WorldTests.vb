@@ -97,7 +97,7 @@ Public Class WorldTests
         Assert.True(pad.isButtonDown(pad.BUTTON_A))
         Assert.False(pad.isButtonDown(pad.BUTTON_B))
         pad.UpdateAnalogueSticksData()
-        Assert.Equal(100, pad.leftSitck_x.Value)
+        Assert.Equal(100, pad.leftStick_x.Value)
         Assert.Equal(-50, pad.rightStick_y.Value)
     End Sub
 
