@@ -68,7 +68,7 @@ Partial Public Class THulk
                         hulkToDirHeading = Helper.DirectionToHeading(Vector3.Normalize(targetPos - Player.Character.Position))
                         ' Heading is recomputed because the player may have moved during the jab.
                         Player.Character.Heading = hulkToDirHeading
-                        Player.Character.Animation.Play(animSetClimb, animAirFalling, 8.0F, CType(16, AnimationFlags))
+                        Player.Character.Animation.Play(animSetClimb, animAirFalling, 8.0F, AnimationFlags.Unknown05)
                         GTA.Script.Wait(10)
                         'set speed so that as hulk flies after target we dont miss car...
                         Native.Function.Call("SET_CHAR_ANIM_SPEED", Player.Character, animSetClimb.Name, animAirFalling, 0.3)
@@ -222,7 +222,7 @@ Partial Public Class THulk
                             targetVeh.FreezePosition = False
                         End If
                         Player.Character.Velocity = Vector3.WorldDown * 2
-                        Player.Character.Animation.Play(animSetPunchs1, "pickuprubbish", 8, CType(1, AnimationFlags))
+                        Player.Character.Animation.Play(animSetPunchs1, "pickuprubbish", 8, AnimationFlags.Unknown01)
                         GTA.Script.Wait(10)
                         Native.Function.Call("SET_CHAR_ANIM_SPEED", Player.Character, animSetPunchs1.Name, "pickuprubbish", 1.5)
                         'if helicopter allow hulk to punch for in air hits
@@ -236,7 +236,7 @@ Partial Public Class THulk
                         ' On the ground, a small explosion goes off 3 m above the player. Against
                         ' a helicopter, one with strength 20 goes off at the player's position.
                         If Not Exists(targetVeh) OrElse Not isHelicopter Then
-                            World.AddExplosion(Player.Character.Position + Vector3.WorldUp * 3, CType(0, ExplosionType), 1, False, True, 0)
+                            World.AddExplosion(Player.Character.Position + Vector3.WorldUp * 3, ExplosionType.Default, 1, False, True, 0)
                             If Exists(targetPed) Then
                                 targetPos = targetPed.Position.ToGround()
                                 Native.Function.Call("trigger_PTFX_on_ped", "blood_shotgun_exit", targetPed, 0, 0, 0, 0, 0, 0, 5.0)
@@ -247,7 +247,7 @@ Partial Public Class THulk
                                 Native.Function.Call("trigger_PTFX", "imp_bullet_concrete", targetPos.X, targetPos.Y, targetPos.Z, 0, 0, 0, 5.0)
                             End If
                         Else
-                            World.AddExplosion(Player.Character.Position, CType(0, ExplosionType), 20, False, True, 0)
+                            World.AddExplosion(Player.Character.Position, ExplosionType.Default, 20, False, True, 0)
                         End If
                         Native.Function.Call("CAM_PROCESS", Game.CurrentCamera, True)
                         Native.Function.Call("SET_CAM_SHAKE", Game.CurrentCamera, 0, 300)
@@ -268,10 +268,10 @@ Partial Public Class THulk
                             targetVeh.ApplyForce(Vector3.WorldDown * 10)
                             Player.Character.ApplyForce(Vector3.WorldDown * 10)
                             'hulk woosh to ground
-                            Player.Character.Animation.Play(animSetClimb, animAirFalling, 8.0F, CType(16, AnimationFlags))
+                            Player.Character.Animation.Play(animSetClimb, animAirFalling, 8.0F, AnimationFlags.Unknown05)
                             GTA.Script.Wait(10)
                             Native.Function.Call("SET_CHAR_ANIM_SPEED", Player.Character, animSetClimb.Name, animAirFalling, 0.7)
-                            While flightTime < 2000 AndAlso Player.Character.Position.DistanceTo(World.GetGroundPosition(Player.Character.Position, CType(0, GroundType))) > 2
+                            While flightTime < 2000 AndAlso Player.Character.Position.DistanceTo(World.GetGroundPosition(Player.Character.Position, GroundType.Closest)) > 2
                                 flightTime += 10
                                 GTA.Script.Wait(10)
                                 targetVeh.ApplyForce(Vector3.WorldDown)
@@ -283,7 +283,7 @@ Partial Public Class THulk
                                     Return
                                 End If
                             End While
-                            Player.Character.Animation.Play(animSetHit, animHitGround_1, 8.0F, CType(1, AnimationFlags))
+                            Player.Character.Animation.Play(animSetHit, animHitGround_1, 8.0F, AnimationFlags.Unknown01)
                             GTA.Script.Wait(250)
                         Else
                             GTA.Script.Wait(250)
@@ -403,7 +403,7 @@ Partial Public Class THulk
             'hulk in firing position, do a jump then floor punch
             Player.Character.ApplyForce(Vector3.WorldUp * rageMeter)
             GTA.Script.Wait(200)
-            While Player.Character.Animation.isPlaying(animSetPunchGround, "yawn_rub_eyes") AndAlso Player.Character.Position.DistanceTo(World.GetGroundPosition(Player.Character.Position, CType(0, GroundType))) > 2
+            While Player.Character.Animation.isPlaying(animSetPunchGround, "yawn_rub_eyes") AndAlso Player.Character.Position.DistanceTo(World.GetGroundPosition(Player.Character.Position, GroundType.Closest)) > 2
                 ' The pose is frozen at 35% while airborne. The loop ends once upward speed drops
                 ' under 2 or the player is within 2 m of the ground.
                 If Player.Character.Animation.GetCurrentAnimationTime(animSetPunchGround, "yawn_rub_eyes") >= 0.35 Then
@@ -425,14 +425,14 @@ Partial Public Class THulk
             GTA.Script.Wait(300)
             'smash to the ground to cause more destruction
             Native.Function.Call("SET_CHAR_ANIM_SPEED", Player.Character, animSetPunchGround.Name, "yawn_rub_eyes", 0.001)
-            While Player.Character.Position.DistanceTo(World.GetGroundPosition(Player.Character.Position, CType(0, GroundType))) > 3
+            While Player.Character.Position.DistanceTo(World.GetGroundPosition(Player.Character.Position, GroundType.Closest)) > 3
                 Player.Character.ApplyForce(Vector3.WorldDown * 10)
                 GTA.Script.Wait(10)
                 Player.Character.Heading = Game.CurrentCamera.Heading
             End While
 
             Native.Function.Call("SET_ANIM_GROUP_FOR_CHAR", Player.Character, "move_player")
-            Player.Character.Animation.Play(animSetPunchs1, "pickuprubbish", 8.0F, CType(1, AnimationFlags))
+            Player.Character.Animation.Play(animSetPunchs1, "pickuprubbish", 8.0F, AnimationFlags.Unknown01)
             GTA.Script.Wait(10)
             Native.Function.Call("SET_CHAR_ANIM_SPEED", Player.Character, animSetPunchs1.Name, "pickuprubbish", 1.5)
 

@@ -628,7 +628,7 @@ Partial Public Class THulk
             player.Character.Animation.isPlaying(animSetJump, "jump_land_roll") AndAlso _
           player.Character.Animation.GetCurrentAnimationTime(animSetJump, "jump_land_roll") > 0.45 Then
 
-            player.Character.Animation.Play(Me.animSetMovePlayer, "run", 8.0F, CType(1, AnimationFlags))
+            player.Character.Animation.Play(Me.animSetMovePlayer, "run", 8.0F, AnimationFlags.Unknown01)
 
         End If
         '--------------------------------------------------------------
