@@ -138,8 +138,7 @@ Partial Public Class THulk : Inherits Script
             timeCheckBigJumpBug = 200
             If Player.Character.Velocity.Length() < 3 Then
 
-                Dim gp As Vector3 = Player.Character.Position
-                If ((gp.DistanceTo(Player.Character.Position.ToGround()) < 2) AndAlso (Player.Character.Animation.isPlaying(animSetClimb, animAirFalling))) Then
+                If ((Player.Character.Position.DistanceTo(Player.Character.Position.ToGround()) < 2) AndAlso (Player.Character.Animation.isPlaying(animSetClimb, animAirFalling))) Then
                     Player.Character.Animation.Play(animSetHit, animHitGround_1, 8.0F)
                 End If
             End If
@@ -155,7 +154,7 @@ Partial Public Class THulk : Inherits Script
 
             Dim gp As Vector3 = World.GetGroundPosition(Player.Character.Position, GroundType.Closest)
 
-            If ((gp.Z <= 0)) Then Exit Sub
+            If gp.Z <= 0 Then Exit Sub
 
             Dim dist As Double = Player.Character.Position.DistanceTo(gp)
 

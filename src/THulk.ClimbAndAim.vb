@@ -61,7 +61,6 @@ Partial Public Class THulk
                             ' Waiting a tick lets the animation start before its speed is changed.
                             Wait(10)
                             [Function].Call("SET_CHAR_ANIM_SPEED", Player.Character, animSetClimb.Name, animAirFalling, 0.5)
-                            Dim tTimer As Double = 0
                             Player.Character.ApplyForce(Player.Character.Direction * -5 + Vector3.WorldUp * 15)
                             Wait(300)
                             tempVec = Game.CurrentCamera.Direction

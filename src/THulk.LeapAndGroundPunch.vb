@@ -374,15 +374,13 @@ Partial Public Class THulk
             ' Peds are gathered before the jump, around the charge-time point, within rageMeter
             ' metres. The player and peds in vehicles are skipped. Ragdoll is unblocked so the
             ' later forces can throw them.
-            Dim pedsObj() As Ped = World.GetPeds(explodePos, rageMeter)
-            For Each ped As Ped In pedsObj
+            For Each ped As Ped In World.GetPeds(explodePos, rageMeter)
                 If Exists(ped) AndAlso ped <> Player.Character AndAlso Not ped.isInVehicle() Then
                     ped.PreventRagdoll = False
                     affectPed.Add(ped)
                 End If
             Next
-            Dim objs() As [Object] = World.GetAllObjects()
-            For Each obj As [Object] In objs
+            For Each obj As [Object] In World.GetAllObjects()
                 ' Objects used for lifting cars, the dumpster and held poles are left out so the
                 ' wave does not pull them loose. Objects use a fixed 25 m radius, whatever the
                 ' rage.
@@ -454,8 +452,7 @@ Partial Public Class THulk
             Next
             ' Vehicles are gathered after landing, around the new impact point. The player's own
             ' vehicle is skipped.
-            Dim vehs() As Vehicle = World.GetVehicles(explodePos, rageMeter)
-            For Each veh As Vehicle In vehs
+            For Each veh As Vehicle In World.GetVehicles(explodePos, rageMeter)
                 If Exists(veh) Then
                     If veh <> Player.Character.CurrentVehicle Then
                         affectVeh.Add(veh)

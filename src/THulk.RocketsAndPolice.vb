@@ -165,7 +165,7 @@ Partial Public Class THulk
                 If scareRadius < 25 Then
                     scareRadius = 25
                 End If
-                For Each ped In World.GetPeds(Player.Character.Position, (CSng(scareRadius * 1.5)))
+                For Each ped In World.GetPeds(Player.Character.Position, scareRadius * 1.5)
                     If Exists(ped) AndAlso ped <> Player.Character Then
                         If ped.PedType = PedType.Cop Then
                             If wantedLevel < 1 Then
@@ -236,8 +236,6 @@ Partial Public Class THulk
             timeSearchForHeli = 500
             
             If wantedLevel > 0 Then
-                Dim closestCopWithNormalGun As Ped = Nothing
-                Dim closestCopWithRPG As Ped = Nothing
                 Dim foundHeli As Boolean
                 ' Each annihilator within 200 units is wrapped only once, matched by its heli
                 ' reference.

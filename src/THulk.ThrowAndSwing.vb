@@ -23,7 +23,7 @@ Partial Public Class THulk
             Wait(200)
             Player.Character.Animation.Play(animSetThrow, animThrowLong, 8.0F, AnimationFlags.Unknown01)
             Wait(100)
-            grabbedPed.ApplyForce((Player.Character.Direction) * -10.0F)
+            grabbedPed.ApplyForce(Player.Character.Direction * -10.0F)
             GTA.Native.Function.Call("SET_CHAR_ANIM_CURRENT_TIME", Player.Character, animSetThrow.Name, animThrowLong, 0.2)
 
             bMakeForce = True
@@ -89,7 +89,7 @@ Partial Public Class THulk
             Player.Character.FreezePosition = True
             ' The direction is taken once, so every slam uses the same axis.
             Dim playerDirection As Vector3 = Player.Character.Direction
-            grabbedPed.ApplyForce((Player.Character.Direction) * -10.0F + Vector3.WorldDown)
+            grabbedPed.ApplyForce(Player.Character.Direction * -10.0F + Vector3.WorldDown)
             Player.Character.Animation.Play(animSetThrow, animThrowLong, 8.0F, AnimationFlags.Unknown01)
             Wait(100)
 
@@ -387,7 +387,7 @@ Partial Public Class THulk
 
             grabbedPole.Detach()
             ' The pole gets a small push of about unit length toward the player's right.
-            grabbedPole.ApplyForce((Player.Character.GetOffsetPosition(Vector3.RelativeRight) - Player.Character.Position))
+            grabbedPole.ApplyForce(Player.Character.GetOffsetPosition(Vector3.RelativeRight) - Player.Character.Position)
             grabbedPole = Nothing
         ElseIf (Exists(grabbedPed)) Then
 

@@ -297,8 +297,6 @@ Partial Public Class THulk
 
             player.Character.Task.ClearAllImmediately()
 
-            Dim v As Vector3 = player.Character.Direction
-
             If bScriptOn Then
 
                 GTA.Game.FadeScreenOut(1000, True)
@@ -467,18 +465,18 @@ Partial Public Class THulk
         If bBigJumpAttack Then
 
             v = player.Character.Velocity
-            Dim tmp As Double = player.Character.Velocity.Z
+            Dim verticalSpeed As Double = player.Character.Velocity.Z
             v.Z = 0
 
             ' Going up only ends after falling faster than 5, so the extra downward pull starts on
             ' a real descent.
-            If bGoingUp AndAlso tmp < -5 Then
+            If bGoingUp AndAlso verticalSpeed < -5 Then
 
                 bGoingUp = False
 
             End If
 
-            If tmp <= 1 AndAlso tmp > -4 Then
+            If verticalSpeed <= 1 AndAlso verticalSpeed > -4 Then
 
                 ' Adds the script Interval, not intervalFix, while vertical speed is between -4
                 ' and 1.
@@ -489,9 +487,9 @@ Partial Public Class THulk
             ' Once descending, and while still slower than 20 downward, vertical speed is forced
             ' to ZVelFix. ZVelFix drops 0.4 on every tick it is applied, so after 10 ticks it is
             ' 4.0 lower. Horizontal speed is kept.
-            If Not bGoingUp AndAlso tmp > -20 Then
+            If Not bGoingUp AndAlso verticalSpeed > -20 Then
 
-                ZVelFix -= ((0.4))
+                ZVelFix -= 0.4
                 v.Z = CSng(ZVelFix)
                 player.Character.Velocity = v
 
